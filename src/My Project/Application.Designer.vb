@@ -1,0 +1,20 @@
+Namespace My
+
+    ' Start des Programms über das VB-Anwendungsframework: Hauptfenster ist die Standardinstanz von frm_Hauptmaske.
+    Partial Friend Class MyApplication
+
+        <Global.System.Diagnostics.DebuggerStepThrough()> _
+        Public Sub New()
+            MyBase.New(Global.Microsoft.VisualBasic.ApplicationServices.AuthenticationMode.Windows)
+            Me.IsSingleInstance = False
+            Me.EnableVisualStyles = True
+            Me.SaveMySettingsOnExit = True
+            Me.ShutDownStyle = Global.Microsoft.VisualBasic.ApplicationServices.ShutdownMode.AfterMainFormCloses
+        End Sub
+
+        <Global.System.Diagnostics.DebuggerStepThrough()> _
+        Protected Overrides Sub OnCreateMainForm()
+            Me.MainForm = Global.OBRORIO.Mobile.Client.My.MyProject.Forms.frm_Hauptmaske
+        End Sub
+    End Class
+End Namespace
