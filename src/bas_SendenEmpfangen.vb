@@ -110,7 +110,7 @@ Module bas_SendenEmpfangen
                     Dim bytes() As Byte = Convert.FromBase64String(v)
                     Dim basisPfad As String = System.IO.Path.GetFullPath(My.Application.Info.DirectoryPath)
                     Dim zielPfad As String = System.IO.Path.GetFullPath(System.IO.Path.Combine(basisPfad, con.filename))
-                    If zielPfad.StartsWith(basisPfad.TrimEnd("\"c) & "\", StringComparison.OrdinalIgnoreCase) Then
+                    If zielPfad.StartsWith(basisPfad.TrimEnd(System.IO.Path.DirectorySeparatorChar) & System.IO.Path.DirectorySeparatorChar, StringComparison.OrdinalIgnoreCase) Then
                         System.IO.File.WriteAllBytes(zielPfad, bytes)
                     End If
 

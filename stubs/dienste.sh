@@ -13,7 +13,7 @@ pids=()
 aufraeumen() { for p in "${pids[@]}"; do kill "$p" 2>/dev/null || true; done; wait 2>/dev/null || true; }
 trap aufraeumen EXIT
 warten() { for i in $(seq 120); do (echo > "/dev/tcp/127.0.0.1/$1") 2>/dev/null && return; sleep 0.5; done; echo "Port $1 antwortet nicht"; exit 1; }
-ini() { grep -A1 -x "\[$1\]" src/Database.ini | tail -n 1 | tr -d '\r'; }
+ini() { tr -d '\r' < src/Database.ini | grep -A1 -x "\[$1\]" | tail -n 1; }
 datenbank=$(ini ServerDatenbank)
 benutzer=$(ini Anmeldename)
 kennwort=$(ini Kennwort | awk '{ s = ""; for (i = 6; i <= length($0); i += 6) s = s substr($0, i, 1); print s }')
