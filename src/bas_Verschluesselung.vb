@@ -1,6 +1,3 @@
-Imports System.Security.Cryptography
-Imports System.Text
-
 Module bas_Verschluesselung
     ' Zeilenverschlüsselung des Protokolls: AES mit der angegebenen Schlüssellänge, Schlüssel aus der
     ' Schlüsselzeichenkette abgeleitet, Zufalls-IV vor dem Geheimtext, alles als Base64 in einer Zeile.

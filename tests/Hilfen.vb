@@ -1,5 +1,3 @@
-Imports System.Data.SqlClient
-
 ' Gemeinsame Hilfen der Tests: Datenbank aus Database.ini, Hauptfenster, Warten mit laufender
 ' Nachrichtenschleife und ein Server, dessen Rolle der Test selbst spielt.
 Module Hilfen

@@ -1,7 +1,5 @@
 ' Stand-in for ADO's COM library (ADODB), which does not exist here: only the members that the client
 ' calls, doing the work through System.Data.SqlClient.
-Imports System.Data.SqlClient
-Imports System.Text.RegularExpressions
 
 Public Enum CursorTypeEnum
     adOpenKeyset = 1

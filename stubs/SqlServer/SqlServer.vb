@@ -35,7 +35,6 @@ Module SqlServer
                         Dim pos As Integer = BitConverter.ToInt32(daten, 0)
                         Senden(strom, Ausfuehren(db, Encoding.Unicode.GetString(daten, pos, daten.Length - pos), New List(Of MySqlParameter), False))
                     Case &H3 : Senden(strom, Rpc(db, daten))
-                    Case &H6 : Senden(strom, Fertig(&HFD, &H20, 0))
                 End Select
             Loop
         Catch ex As Exception
@@ -169,12 +168,7 @@ Module SqlServer
                         Case &H26 : wert = If(laenge = 1, CObj(d(pos)), If(laenge = 2, BitConverter.ToInt16(d, pos), If(laenge = 4, BitConverter.ToInt32(d, pos), BitConverter.ToInt64(d, pos))))
                         Case &H68 : wert = d(pos) <> 0
                         Case &H6D : wert = If(laenge = 4, CDbl(BitConverter.ToSingle(d, pos)), BitConverter.ToDouble(d, pos))
-                        Case &H6F
-                            If laenge = 4 Then
-                                wert = New DateTime(1900, 1, 1).AddDays(BitConverter.ToUInt16(d, pos)).AddMinutes(BitConverter.ToUInt16(d, pos + 2))
-                            Else
-                                wert = New DateTime(1900, 1, 1).AddDays(BitConverter.ToInt32(d, pos)).AddMilliseconds(Math.Round(BitConverter.ToUInt32(d, pos + 4) * 10 / 3))
-                            End If
+                        Case &H6F : wert = New DateTime(1900, 1, 1).AddDays(BitConverter.ToInt32(d, pos)).AddMilliseconds(Math.Round(BitConverter.ToUInt32(d, pos + 4) * 10 / 3))
                     End Select
                 End If
                 pos = pos + laenge
@@ -188,9 +182,9 @@ Module SqlServer
                     wert = New Decimal(BitConverter.ToInt32(b, 0), BitConverter.ToInt32(b, 4), BitConverter.ToInt32(b, 8), d(pos) = 0, skala)
                 End If
                 pos = pos + laenge
-            Case &HE7, &HA7, &HEF, &HAF, &HA5, &HAD
+            Case &HE7
                 Dim maximal As Integer = BitConverter.ToUInt16(d, pos + 1)
-                pos = pos + 3 + If(typ = &HA5 OrElse typ = &HAD, 0, 5)
+                pos = pos + 8
                 Dim bytes() As Byte = Nothing
                 If maximal = &HFFFF Then
                     If BitConverter.ToUInt64(d, pos) <> UInt64.MaxValue Then
@@ -214,13 +208,7 @@ Module SqlServer
                         pos = pos + laenge
                     End If
                 End If
-                If bytes IsNot Nothing Then
-                    Select Case typ
-                        Case &HE7, &HEF : wert = Encoding.Unicode.GetString(bytes)
-                        Case &HA7, &HAF : wert = Encoding.Latin1.GetString(bytes)
-                        Case Else : wert = bytes
-                    End Select
-                End If
+                If bytes IsNot Nothing Then wert = Encoding.Unicode.GetString(bytes)
             Case Else
                 Throw New NotSupportedException("TDS-Typ " & typ & " wird nicht unterstützt")
         End Select
