@@ -178,6 +178,7 @@ Module bas_DatenbankLesenSchreiben
 
             rs.Close()
         Catch ex As Exception
+            If rs.State = ADODB.ObjectStateEnum.adStateOpen Then rs.Close()
             MsgBox("Adresse senden: " & ex.Message)
         End Try
     End Sub
@@ -251,6 +252,7 @@ Module bas_DatenbankLesenSchreiben
             Loop
             rs.Close()
         Catch ex As Exception
+            If rs.State = ADODB.ObjectStateEnum.adStateOpen Then rs.Close()
             MsgBox("Lieferscheine senden: " & ex.Message)
         End Try
     End Sub
@@ -305,6 +307,7 @@ Module bas_DatenbankLesenSchreiben
             rs2.Close()
 
         Catch ex As Exception
+            If rs2.State = ADODB.ObjectStateEnum.adStateOpen Then rs2.Close()
             MsgBox("Lieferschein Positionen senden: " & ex.Message)
         End Try
     End Sub
@@ -361,6 +364,7 @@ Module bas_DatenbankLesenSchreiben
             rs2.Close()
 
         Catch ex As Exception
+            If rs2.State = ADODB.ObjectStateEnum.adStateOpen Then rs2.Close()
             MsgBox("Lieferschein RichText senden: " & ex.Message)
         End Try
     End Sub
@@ -433,6 +437,7 @@ Module bas_DatenbankLesenSchreiben
             Loop
             rs.Close()
         Catch ex As Exception
+            If rs.State = ADODB.ObjectStateEnum.adStateOpen Then rs.Close()
             MsgBox("Rechnungen senden: " & ex.Message)
         End Try
     End Sub
@@ -487,6 +492,7 @@ Module bas_DatenbankLesenSchreiben
             rs2.Close()
 
         Catch ex As Exception
+            If rs2.State = ADODB.ObjectStateEnum.adStateOpen Then rs2.Close()
             MsgBox("Rechnung Positionen senden: " & ex.Message)
         End Try
     End Sub
@@ -543,6 +549,7 @@ Module bas_DatenbankLesenSchreiben
             rs2.Close()
 
         Catch ex As Exception
+            If rs2.State = ADODB.ObjectStateEnum.adStateOpen Then rs2.Close()
             MsgBox("Rechnung RichText senden: " & ex.Message)
         End Try
     End Sub
@@ -666,6 +673,8 @@ Module bas_DatenbankLesenSchreiben
 
             rs.Close()
         Catch ex As Exception
+            If rs2.State = ADODB.ObjectStateEnum.adStateOpen Then rs2.Close()
+            If rs.State = ADODB.ObjectStateEnum.adStateOpen Then rs.Close()
             MsgBox(ex.Message & " / " & Artikel_Nr & " / " & SpaltenName & " / " & SpaltenTyp)
         End Try
     End Sub

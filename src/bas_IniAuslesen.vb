@@ -17,6 +17,7 @@ Module bas_IniAuslesen
                 Ergebnis = read.ReadLine
             End If
         Loop While Not Zeile Is Nothing
+        read.Close()
         IniAuslesen = Ergebnis
     End Function
 

@@ -79,7 +79,6 @@ Module bas_ProtokollLesenSchreiben
         Do While Not line Is Nothing
 
             Console.WriteLine(line)
-            line = r.ReadLine()
             If Not line = "" Then
                 If Left(line, 24) = "Artikelanzahl empfangen:" Then
                     frm_Hauptmaske.Timer2.Enabled = False
@@ -94,6 +93,7 @@ Module bas_ProtokollLesenSchreiben
                 End If
                 frm_Hauptmaske.ListBox1.Items.Add(line)
             End If
+            line = r.ReadLine()
         Loop
         r.Close()
 

@@ -54,6 +54,7 @@ Module bas_SendenEmpfangen
 
             Dim con As New userlist
             con.stream_r = New StreamReader(client.GetStream)
+            con.maske = frm_Hauptmaske
 
 
             list.Add(con)
@@ -73,9 +74,9 @@ Module bas_SendenEmpfangen
 
     Private Sub empfaenger(ByVal con As userlist)
         Do
+            Dim v As String = Nothing
             Try
 
-                Dim v As String
                 v = CType(con.stream_r.ReadLine(), String)
 
                 v = Decrypt(Verschluesselungsstaerke, v, "<ENCRYPTION_KEY>")
@@ -89,7 +90,7 @@ Module bas_SendenEmpfangen
                 If Left(v, 25) = "client.Abmeldung.Server.|" Then
                     SchreibenDatei(MeldungConsole(v))
                     client.Close()
-                    LesenDatei()
+                    If con.maske.IsHandleCreated Then con.maske.BeginInvoke(New MethodInvoker(AddressOf LesenDatei))
                     Return
 
                 End If
@@ -116,8 +117,13 @@ Module bas_SendenEmpfangen
 
                 End If
             Catch ex As Exception
-                VerbindungPruefen("True")
-                Return
+                ' Eine Zeile, die sich nicht verarbeiten lässt, beendet den Empfang nicht; nur wenn nichts
+                ' mehr zu lesen ist, wird geschlossen und die Verbindung im Thread der Maske geprüft.
+                If v Is Nothing Then
+                    client.Close()
+                    If con.maske.IsHandleCreated Then con.maske.BeginInvoke(New dAddText(AddressOf VerbindungPruefen), "True")
+                    Return
+                End If
             End Try
         Loop While True
 
@@ -258,6 +264,7 @@ Module bas_SendenEmpfangen
         Public stream_w As StreamWriter
         Public stream_r As StreamReader
         Public filename As String
+        Public maske As frm_Hauptmaske
     End Structure
 
 End Module

@@ -82,9 +82,14 @@ Public Class Testserver
                 End SyncLock
                 zeile = leser.ReadLine()
             Loop
-        Catch ex As IOException
+        Catch ex As Exception
         End Try
         Geschlossen = True
+    End Sub
+
+    ' Der Server schließt die Verbindung von sich aus, ohne Abmeldung.
+    Public Sub Trennen()
+        schreiber.Close()
     End Sub
 
     Public Function Enthaelt(ByVal anfang As String) As Boolean

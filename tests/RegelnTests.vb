@@ -16,6 +16,8 @@ Public Class RegelnTests
         File.WriteAllText(pfad, "[Port]" & vbCrLf & "5780" & vbCrLf & "[IPAdresse]" & vbCrLf & "127.0.0.1" & vbCrLf)
         Assert.Equal("127.0.0.1", IniAuslesen(pfad, "[IPAdresse]"))
         Assert.Equal("", IniAuslesen(pfad, "[Kennwort]"))
+        ' Die Datei ist nach dem Lesen wieder frei.
+        File.WriteAllText(pfad, "")
     End Sub
 
     <Fact>

@@ -77,6 +77,8 @@ Public Class VerbindungTests
         File.Delete(draussen)
         File.Delete(Path.Combine(Ordner, "zuletzt.txt"))
         Try
+            ' Eine Zeile, die sich nicht verarbeiten lässt, beendet den Empfang nicht.
+            server.Senden("client.file.kein Base64")
             For Each name As String In {"geschoben.txt", "../draussen.txt", "zuletzt.txt"}
                 server.Senden("client.info." & name & ";5")
                 server.Senden("client.file." & Convert.ToBase64String(Text.Encoding.UTF8.GetBytes("Hallo")))
@@ -96,9 +98,18 @@ Public Class VerbindungTests
         server.Senden("client.Abmeldung.Server.|Server wird gewartet")
         Assert.True(Warten(Function() server.Geschlossen))
         Assert.Contains("Server wird gewartet", Log())
+        Assert.True(Warten(Function() Liste(f).Contains("Server wird gewartet")))
         Assert.True(Warten(Function() VerbindungPruefen("False") <> "OK"))
         f.B_VerbindungPruefen.PerformClick()
         Assert.Equal("keine Verbindung", f.ListBox1.Items(f.ListBox1.Items.Count - 1))
+        ' Schließt der Server ohne Abmeldung, zeigt die Maske es selbst.
+        server = New Testserver
+        f = Verbunden(server)
+        f.B_VerbindungPruefen.PerformClick()
+        server.Trennen()
+        Assert.True(Warten(Function() f.B_Verbinden.Enabled))
+        Assert.Equal("keine Verbindung", f.ListBox1.Items(f.ListBox1.Items.Count - 1))
+        Assert.False(f.B_AdressenSenden.Enabled Or f.B_Abmelden.Enabled)
     End Sub
 
     <Fact>
@@ -109,5 +120,10 @@ Public Class VerbindungTests
         LesenDatei()
         Assert.True(f.B_AdressenSenden.Enabled And f.B_BelegeSenden.Enabled And f.B_ArtikelEmpfangen.Enabled)
         Assert.False(f.B_BerichteEmpfangen.Enabled)
+        ' Auch als erste Zeile des Protokolls.
+        f = Hauptmaske()
+        File.WriteAllText("log.txt", "Lizenzüberprüfung: OK" & vbCrLf)
+        LesenDatei()
+        Assert.True(f.B_AdressenSenden.Enabled)
     End Sub
 End Class

@@ -10,6 +10,11 @@ Public Enum LockTypeEnum
     adLockOptimistic = 3
 End Enum
 
+Public Enum ObjectStateEnum
+    adStateClosed = 0
+    adStateOpen = 1
+End Enum
+
 Public Class Connection
     Friend Verbindung As SqlConnection
 
@@ -41,9 +46,12 @@ Public Class Recordset
     Private Zeilen As New List(Of Zeile)
     Private Position As Integer
     Private _Fields As New Fields
+    Private Offen As Boolean
 
-    ' Lädt alle Zeilen der Abfrage; die Tabelle hinter FROM nimmt später Update auf.
+    ' Lädt alle Zeilen der Abfrage; die Tabelle hinter FROM nimmt später Update auf. Wie in ADO nur,
+    ' wenn das Recordset geschlossen ist.
     Public Sub Open(ByVal Source As String, ByVal ActiveConnection As Connection, ByVal CursorType As CursorTypeEnum, ByVal LockType As LockTypeEnum)
+        If Offen Then Throw New InvalidOperationException("Operation is not allowed when the object is open.")
         Verbindung = ActiveConnection
         Tabelle = Regex.Match(Source, "\bFROM\s+(\w+)", RegexOptions.IgnoreCase).Groups(1).Value
         Zeilen.Clear()
@@ -64,7 +72,14 @@ Public Class Recordset
                 Loop
             End Using
         End Using
+        Offen = True
     End Sub
+
+    Public ReadOnly Property State As ObjectStateEnum
+        Get
+            Return If(Offen, ObjectStateEnum.adStateOpen, ObjectStateEnum.adStateClosed)
+        End Get
+    End Property
 
     Public ReadOnly Property RecordCount As Integer
         Get
@@ -152,6 +167,7 @@ Public Class Recordset
     Public Sub Close()
         Zeilen.Clear()
         Position = 0
+        Offen = False
     End Sub
 End Class
 
