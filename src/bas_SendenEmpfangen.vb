@@ -11,9 +11,8 @@ Module bas_SendenEmpfangen
     Private AbmeldungServer As String
     Private TextVerschluesseln As String
     Function MeldungConsole(ByVal TextString)
-        Dim x As Integer = 1
         Dim position As Integer
-        position = InStr(x, TextString, "|")
+        position = InStr(TextString, "|")
         Return Right(TextString, Len(TextString) - position)
     End Function
 
@@ -77,7 +76,7 @@ Module bas_SendenEmpfangen
             Dim v As String = Nothing
             Try
 
-                v = CType(con.stream_r.ReadLine(), String)
+                v = con.stream_r.ReadLine()
 
                 v = Decrypt(Verschluesselungsstaerke, v, "<ENCRYPTION_KEY>")
 
