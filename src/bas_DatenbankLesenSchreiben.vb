@@ -22,7 +22,7 @@ Module bas_DatenbankLesenSchreiben
     Private TextVerschluesseln As String
 
     Private Function SQLText(ByVal Wert As Object) As String
-        Return Replace(CStr(Wert & ""), "'", "''")
+        Return Replace(Wert & "", "'", "''")
     End Function
 
     Public Sub AnmeldeImformationen()
@@ -59,9 +59,8 @@ Module bas_DatenbankLesenSchreiben
         Using myConnection As New SqlConnection(myConnectionString)
             myConnection.Open()
 
-            Dim mySQL As String = SQLString
             Dim myCommand As SqlCommand = myConnection.CreateCommand()
-            myCommand.CommandText = mySQL
+            myCommand.CommandText = SQLString
 
             Dim myDataReader As SqlDataReader = myCommand.ExecuteReader()
             While myDataReader.Read()
@@ -87,9 +86,8 @@ Module bas_DatenbankLesenSchreiben
         Using myConnection As New SqlConnection(myConnectionString)
             myConnection.Open()
 
-            Dim mySQL As String = SQLString
             Dim myCommand As SqlCommand = myConnection.CreateCommand()
-            myCommand.CommandText = mySQL
+            myCommand.CommandText = SQLString
             myCommand.Parameters.AddWithValue("@ComputerName", frm_Hauptmaske.T_ComputerName.Text)
 
             Dim myDataReader As SqlDataReader = myCommand.ExecuteReader()
