@@ -15,7 +15,7 @@ Public Class frm_Hauptmaske
 
         ' The version in this text is written out separately from VersionProgramm, so both must be
         ' changed together.
-        T_InfoVersion.Text = ("copyright© 2013-2015 by M.CONNECT® Systemhaus GmbH Version 1.2.08")
+        T_InfoVersion.Text = "copyright© 2013-2015 by M.CONNECT® Systemhaus GmbH Version 1.2.08"
         T_Version.Text = VersionProgramm
         T_ComputerName.Text = Environment.MachineName
 
